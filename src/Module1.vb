@@ -61,10 +61,11 @@ Sub Main()
            "Cause: " & Err.Description, MsgBoxStyle.Critical, _
            "ERROR")
         End Try
-        ' The folder comes from the first chosen file: "C:\parts\a.dwg" is cut at the last
-        ' backslash to give "C:\parts". It is saved even if writing the text file failed.
+        ' The folder comes from the first chosen file: "C:\parts\a.dwg" is cut at the last path
+        ' separator (the backslash on Windows) to give "C:\parts". It is saved even if writing
+        ' the text file failed.
         FI = ofd.FileNames(0)
-        y = FI.LastIndexOf("\")
+        y = FI.LastIndexOf(IO.Path.DirectorySeparatorChar)
         FI = FI.Substring(0, y)
         SaveSetting("GetDirectory", "SaveSetting", "InitialDirectory", FI)
         SaveSetting("GetDirectory", "SaveSetting", "FilterIndex", _
