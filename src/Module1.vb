@@ -22,7 +22,7 @@ Sub Main()
     ofd.Title = "Select File(s) to be opened"
     ' On the first run no setting exists, so the dialog falls back to the program's folder.
     ofd.InitialDirectory = GetSetting("GetDirectory", _
-        "SaveSetting", "InitialDirectory", AppDomain.CurrentDomain.BaseDirectory)
+        "SaveSetting", "InitialDirectory", CurrentLocation)
     ' The filter string alternates description and pattern, separated by bars, with no bar
     ' after the last pair.
     FI = "All files (*.*)|*.*|" & _
