@@ -17,7 +17,7 @@ Sub Main()
     Dim ofd As New OpenFileDialog
     Dim j As Integer
     Dim FI As String
-    Dim x, y As Short
+    Dim FileNumber, SeparatorIndex As Short
     Dim CurrentLocation As String = AppDomain.CurrentDomain.BaseDirectory
     ofd.Title = "Select File(s) to be opened"
     ' On the first run no setting exists, so the dialog falls back to the program's folder.
@@ -45,16 +45,16 @@ Sub Main()
 
     If ofd.ShowDialog() = DialogResult.OK Then
         Try
-            x = FreeFile()
-            FileOpen(x, CurrentLocation & "GetDirectoryFileNames.txt", _
+            FileNumber = FreeFile()
+            FileOpen(FileNumber, CurrentLocation & "GetDirectoryFileNames.txt", _
                 OpenMode.Output)
             ' "0 N" marks success and gives the count. For example, three files give UBound 2
             ' and the header "0 3", followed by three path lines.
-            PrintLine(x, "0 " & CStr(UBound(ofd.FileNames) + 1))
+            PrintLine(FileNumber, "0 " & CStr(UBound(ofd.FileNames) + 1))
             For j = 0 To UBound(ofd.FileNames)
-                PrintLine(x, ofd.FileNames(j))
+                PrintLine(FileNumber, ofd.FileNames(j))
             Next
-            FileClose(x)
+            FileClose(FileNumber)
         Catch
             MsgBox("The following error occured:" & vbCrLf & _
             "Error number " & Err.Number & ", " & vbCrLf & _
@@ -65,20 +65,20 @@ Sub Main()
         ' separator (the backslash on Windows) to give "C:\parts". It is saved even if writing
         ' the text file failed.
         FI = ofd.FileNames(0)
-        y = FI.LastIndexOf(IO.Path.DirectorySeparatorChar)
-        FI = FI.Substring(0, y)
+        SeparatorIndex = FI.LastIndexOf(IO.Path.DirectorySeparatorChar)
+        FI = FI.Substring(0, SeparatorIndex)
         SaveSetting("GetDirectory", "SaveSetting", "InitialDirectory", FI)
         SaveSetting("GetDirectory", "SaveSetting", "FilterIndex", _
                    CStr(ofd.FilterIndex))
 
     Else
         Try
-            x = FreeFile()
-            FileOpen(x, CurrentLocation & "GetDirectoryFileNames.txt", _
+            FileNumber = FreeFile()
+            FileOpen(FileNumber, CurrentLocation & "GetDirectoryFileNames.txt", _
                 OpenMode.Output)
             ' The cancel marker keeps the same two-number form, and no paths follow it.
-            PrintLine(x, "-1 0")
-            FileClose(x)
+            PrintLine(FileNumber, "-1 0")
+            FileClose(FileNumber)
         Catch
             MsgBox("The following error occured:" & vbCrLf & _
             "Error number " & Err.Number & ", " & vbCrLf & _
